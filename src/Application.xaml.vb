@@ -274,7 +274,7 @@ Partial Public Class Application
 
     End Sub
 
-    Private Sub _mainUserinterface_PropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs) Handles _mainUserinterface.PropertyChanged
+    Private Sub _mainUserinterface_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Handles _mainUserinterface.PropertyChanged
 
         If e.PropertyName = "State" Then
 
