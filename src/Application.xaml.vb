@@ -11,7 +11,6 @@ Imports SolbeLia.AutomateWorks
 Imports SolbeLia.AutomateWorks.Api
 Imports SolbeLia.Interfaces.Application
 Imports SolbeLia.Library
-Imports SolbeLia.Library.Application
 Imports SolbeLia.Wpf
 
 
@@ -158,7 +157,7 @@ Partial Public Class Application
                 ' "Activation" mode active, neither worker nor home mode is started.
                 DirectCast(_automateWorks, WorkerApplication).DoSecurityCheck(True)
 
-                If _automateWorks.ActiveMode Is Nothing OrElse Not CType(Me.AutomateWorks.ActiveMode, IApplicationModeDescriptor).Name.Equals("Activation") Then
+                If _automateWorks.ActiveMode Is Nothing OrElse Not _automateWorks.ActiveMode.Name.Equals("Activation") Then
                     If settings.StartWorkerAutomatically Then
                         _automateWorks.ActivateWorkerMode()
                     Else
@@ -218,8 +217,6 @@ Partial Public Class Application
     End Sub
 
     Private Sub Application_InitializeServices() Implements IApplicationHost.InitializeServices
-
-        Dim tpresenter = GetType(IPresenter)
 
         '   0. User interface factory
 
@@ -367,12 +364,12 @@ Partial Public Class Application
 
             ' Returns 0 until the application, its main user interface and that interface's
             ' window all exist.
-            If _automateWorks Is Nothing Then Return Nothing
-            If _automateWorks.MainUserInterface Is Nothing Then Return Nothing
+            If _automateWorks Is Nothing Then Return 0
+            If _automateWorks.MainUserInterface Is Nothing Then Return 0
 
             Dim w = Window.GetWindow(_automateWorks.MainUserInterface)
 
-            If w Is Nothing Then Return Nothing
+            If w Is Nothing Then Return 0
 
             Dim i = New WindowInteropHelper(w)
 
