@@ -27,7 +27,7 @@ Partial Public Class Application
 
     Private _automateWorks As Global.SolbeLia.AutomateWorks.Application
 
-    Private WithEvents _mainUserinterface As IUserInterface
+    Private WithEvents _mainUserInterface As IUserInterface
     Private WithEvents _systemTrayIcon As NotifyIcon
     Private _feedSubscription As IDisposable
 
@@ -62,7 +62,7 @@ Partial Public Class Application
     ''' </summary>
     Public ReadOnly Property MainUserInterface As IUserInterface
         Get
-            Return _mainUserinterface
+            Return _mainUserInterface
         End Get
     End Property
 
@@ -169,7 +169,7 @@ Partial Public Class Application
 
             ' Read after mode activation. Assigning the WithEvents field hooks the state and
             ' termination handlers.
-            _mainUserinterface = _automateWorks.MainUserInterface
+            _mainUserInterface = _automateWorks.MainUserInterface
 
             _systemTrayIcon = New NotifyIcon
             _systemTrayIcon.Icon = My.Resources.AutomateWorksIcon
@@ -271,18 +271,18 @@ Partial Public Class Application
 
     End Sub
 
-    Private Sub _mainUserinterface_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Handles _mainUserinterface.PropertyChanged
+    Private Sub _mainUserInterface_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Handles _mainUserInterface.PropertyChanged
 
         If e.PropertyName = "State" Then
 
-            Select Case _mainUserinterface.State
+            Select Case _mainUserInterface.State
 
                 Case WindowState.Minimized
 
                     ' The job feed is watched only while the window is hidden in the tray.
                     ' Restoring the window disposes the subscription.
                     _feedSubscription = _automateWorks.Subscribe(Me)
-                    _mainUserinterface.Hide()
+                    _mainUserInterface.Hide()
                     _systemTrayIcon.Visible = True
 
                     ' The balloon times out after 5000 ms.
@@ -306,7 +306,7 @@ Partial Public Class Application
     ''' <summary>
     ''' Closing the main user interface ends the whole process, which triggers the Exit handler.
     ''' </summary>
-    Private Sub _mainWindow_Terminated(sender As Object, e As System.EventArgs) Handles _mainUserinterface.Terminated
+    Private Sub _mainUserInterface_Terminated(sender As Object, e As System.EventArgs) Handles _mainUserInterface.Terminated
         MyBase.Shutdown()
     End Sub
 
@@ -388,8 +388,8 @@ Partial Public Class Application
                 ' the icon, and end the feed subscription.
                 AddHandler .Click,
                     Sub()
-                        _mainUserinterface.Show()
-                        _mainUserinterface.State = WindowState.Normal
+                        _mainUserInterface.Show()
+                        _mainUserInterface.State = WindowState.Normal
 
                         _systemTrayIcon.Visible = False
 
@@ -410,8 +410,8 @@ Partial Public Class Application
     ''' </summary>
     Private Sub _systemTrayIcon_DoubleClick(sender As Object, e As System.EventArgs) Handles _systemTrayIcon.DoubleClick
 
-        _mainUserinterface.Show()
-        _mainUserinterface.State = WindowState.Normal
+        _mainUserInterface.Show()
+        _mainUserInterface.State = WindowState.Normal
 
         _systemTrayIcon.Visible = False
 
