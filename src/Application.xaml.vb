@@ -218,24 +218,24 @@ Partial Public Class Application
 
     Private Sub Application_InitializeServices() Implements IApplicationHost.InitializeServices
 
-        '   0. User interface factory
+        ' User interface factory
 
         _userInterfaceFactory = New UserInterfaceFactory
 
-        '   1. View factory
+        ' View factory
 
         _viewFactory = New SolbeLia.Wpf.ViewFactory(Me.GetType.Assembly, "WorkerApplication")
 
-        '   4. Mode activator factory
+        ' Mode factory
 
         _modeFactory = New CallingAssemblyModeFactory(_automateWorks)
         _modeFactory.Initialize("WorkerApplication")
 
-        '   5. Image resource
+        ' Image resource
 
         _imageResource = New ImageResource(Me, ".png")
 
-        '   5. Service container
+        ' Service container
 
         _services = New Services(_automateWorks)
 
